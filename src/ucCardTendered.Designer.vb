@@ -1,0 +1,29 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class ucCardTendered
+    Inherits IBSPI.ucTenderedGetAuthorisation
+
+    'NOTE: The following procedure is required by the component designer
+    'It can be modified using the component designer.  Do not modify it
+    'using the code editor.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the component designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the component designer
+    'It can be modified using the component designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+    End Sub
+
+End Class
