@@ -20,6 +20,9 @@ Public Module CommonEnumsAndConstants
     Public Enum enumLogType
         Message = 1
         Warning = 2
+        Good = 3
+        Request = 4
+        ErrorResponse = 10
         [Error] = 9
     End Enum
 
