@@ -159,7 +159,7 @@ Imports IBSPI
         Me.RaiseButtonStatusEvent(Not Me.IsNew, Me.IsNew)
     End Sub
     Public Sub RaiseButtonStatusEvent() Implements ITenderedOptionControl.RaiseButtonStatusEvent
-        ' Do Nothing
+        MyBase.RaiseButtonStatusChanged(Me._TenderedButtonStatusEventArgs)
     End Sub
     ''' <summary>
     ''' Stores the requested button states in the shared event args, then calls the parameterless
@@ -175,6 +175,12 @@ Imports IBSPI
 #Region "Get Authorisation"
 
     Private WithEvents _GPEProtocol As GPEProtocol = Nothing
+
+    Private Sub _GPEProtocol_Progress(StatusType As CommonEnumsAndConstants.enumLogType, strMessage As String) Handles _GPEProtocol.Progress
+        MyBase.Status(strMessage) = If(StatusType = CommonEnumsAndConstants.enumLogType.Error,
+                                       ucTenderedGetAuthorisation.enumAuthorisationStatus.Error_Getting_Authorisation,
+                                       ucTenderedGetAuthorisation.enumAuthorisationStatus.Getting_Authorisation)
+    End Sub
 
     Protected Overrides Sub OnCancel()
         ' Do Nothing
