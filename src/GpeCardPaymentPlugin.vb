@@ -126,14 +126,15 @@ Public Class GpeCardPaymentPlugin
                 objArgs.SettingValue = objSettings.SerializeToXML
                 objArgs.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.SaveSetting
                 RaiseSettingAction(objArgs)
+                _Settings = objSettings
             End If
         End If
     End Sub
 
     Friend _Settings As clsGPEPluginSettings = Nothing
     ''' <summary>
-    ''' Loads the "General" setting from the host once and caches it in _Settings; later saves
-    ''' through EditSettings do not refresh this copy. Throws if the host returns no value, so
+    ''' Loads the "General" setting from the host once and caches it in _Settings; a save
+    ''' through EditSettings replaces this copy. Throws if the host returns no value, so
     ''' SortOrder and Enabled throw too.
     ''' </summary>
     Friend Sub GetSettings()

@@ -224,10 +224,9 @@ Imports IBSPI
             With Me._GPEProtocol
                 .CardTerminalNameOrIP = voPi._Settings.CardTerminalNameOrIP
                 .CardTerminalListeningPort = voPi._Settings.CardTerminalPortNumber
-                ' Settings hold timeouts in seconds and the protocol takes milliseconds, so 30
-                ' becomes 30000.
-                .ReceiveTimeout = voPi._Settings.ClientReceiveTimeout * 1000
-                .SendTimeout = voPi._Settings.ClientSendTimeout * 1000
+                ' Settings and the protocol both hold timeouts in seconds.
+                .ReceiveTimeout = voPi._Settings.ClientReceiveTimeout
+                .SendTimeout = voPi._Settings.ClientSendTimeout
                 ' - Setup Values from GPE Plugin Control
                 .TenderedAmount = CDec(Me.txtTenderedAmount.Text)
                 .CashbackAount = CDec(Me.txtCashback.Text)
