@@ -73,7 +73,7 @@ Namespace IBSPI
         End Enum
 
         Public WithEvents btnGetAuthorisation As New Button With {.Name = "btnGetAuthorisation", .Text = "Get Authorisation", .Dock = DockStyle.Bottom, .Height = 30}
-        Public lblStatus As New Label With {.Name = "lblStatus", .Text = "Ready", .Dock = DockStyle.Bottom, .Height = 40}
+        Private ReadOnly lblStatus As New Label With {.Name = "lblStatus", .Text = "Ready", .Dock = DockStyle.Bottom, .Height = 40}
 
         ''' <summary>Raised, on the panel's own thread, when Done or Cancel should change.</summary>
         Public Event ButtonStatusChanged(sender As Object, e As TenderedButtonStatusEventArgs)

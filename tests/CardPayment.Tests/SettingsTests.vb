@@ -7,6 +7,9 @@ Public Class SettingsTests
         Dim host As New TestHost(TestHost.SettingsXml(2050))
         Assert.True(host.Plugin.Enabled)
         Assert.Equal(CByte(7), host.Plugin.SortOrder)
+        Assert.NotNull(host.Plugin.Logo)
+        Assert.NotNull(host.Plugin.ButtonImage)
+        Assert.True(IO.File.Exists(host.Plugin.DLLFile))
 
         Dim ex = Assert.Throws(Of Exception)(Function() New TestHost(Nothing).Plugin.Enabled)
         Assert.Equal("Could not get Settigns for this Plugin!", ex.Message)
