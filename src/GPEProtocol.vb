@@ -222,9 +222,11 @@ Public Class GPEProtocol
                         Do
                             If VirtualKey.KeyState(VirtualKey.enumVKey.VK_LCONTROL) AndAlso VirtualKey.KeyState(VirtualKey.enumVKey.VK_SHIFT) Then Throw New Exception("User cancelled the transaction manually!")
                             If Not IsConnected(ComClient) Then Throw New Exception("TCP Client Disconnected!")
-                            ' Reading at offset byteCount appends to the bytes already received,
-                            ' so a message split over several packets is joined into one.
-                            bytesRead = Stream.Read(bytes, byteCount, bytes.Length - byteCount) 'Blocking function. So nothing will be processed until data sent!
+                            ' Reading one byte at offset byteCount appends to the bytes already
+                            ' received and stops at the ETX, so a message split over several packets
+                            ' is joined into one, and the next message in the same packet is left
+                            ' for the next read.
+                            bytesRead = Stream.Read(bytes, byteCount, 1) 'Blocking function. So nothing will be processed until data sent!
                             byteCount += bytesRead ' Increment the number.
                         Loop While bytes(byteCount - 1) <> 3
                         ' Trims the array to exactly the bytes received. If 42 bytes were read,
@@ -259,7 +261,7 @@ Public Class GPEProtocol
                             Do
                                 If VirtualKey.KeyState(VirtualKey.enumVKey.VK_LCONTROL) AndAlso VirtualKey.KeyState(VirtualKey.enumVKey.VK_SHIFT) Then Throw New Exception("User cancelled the transaction manually!")
                                 If Not IsConnected(ComClient) Then Throw New Exception("TCP Client Disconnected!")
-                                bytesRead = Stream.Read(bytes, byteCount, bytes.Length - byteCount) 'Blocking function. So nothing will be processed until data sent!
+                                bytesRead = Stream.Read(bytes, byteCount, 1) 'Blocking function. So nothing will be processed until data sent!
                                 byteCount += bytesRead ' Increment the number.
                             Loop While bytes(byteCount - 1) <> 3
                             ReDim Preserve bytes(byteCount - 1)
@@ -358,7 +360,7 @@ Public Class GPEProtocol
                         Do
                             If VirtualKey.KeyState(VirtualKey.enumVKey.VK_LCONTROL) AndAlso VirtualKey.KeyState(VirtualKey.enumVKey.VK_SHIFT) Then Throw New Exception("User cancelled the transaction manually!")
                             If Not IsConnected(ComClient) Then Throw New Exception("TCP Client Disconnected!")
-                            bytesRead = Stream.Read(bytes, byteCount, bytes.Length - byteCount) 'Blocking function. So nothing will be processed until data sent!
+                            bytesRead = Stream.Read(bytes, byteCount, 1) 'Blocking function. So nothing will be processed until data sent!
                             byteCount += bytesRead ' Increment the number.
                         Loop While bytes(byteCount - 1) <> 3
                         ReDim Preserve bytes(byteCount - 1)
@@ -366,35 +368,37 @@ Public Class GPEProtocol
                     Else
                         Throw New Exception("Cannot read from Network Stream!")
                     End If
-                    ' Unlike GetAuthorisation, the reversal reads exactly two replies and does not
-                    ' skip activity messages.
+                    ' As in GetAuthorisation, the first reply is the confirmation and activity
+                    ' messages before the final reply are skipped.
                     gpeResponse = GPEMessageList.Last
                     'The response should be the confirmation message. If correctly formed then it was received correctly by the Card Terminal.
                     If Not gpeResponse.CorrectlyFormatted Then Throw New Exception($"Confirmation Response is not correctly formatted!{System.Environment.NewLine}{gpeResponse.ErrorMessage}")
                     RaiseEvent Progress(CommonEnumsAndConstants.enumLogType.Warning, $"Request received by Card Terminal!{System.Environment.NewLine}Processing Transaction!")
 
-                    'Await Terminal's reply.
-                    While Not Stream.DataAvailable
-                        If VirtualKey.KeyState(VirtualKey.enumVKey.VK_LCONTROL) AndAlso VirtualKey.KeyState(VirtualKey.enumVKey.VK_SHIFT) Then Throw New Exception("User cancelled the transaction manually!")
-                        Threading.Thread.Sleep(200)
-                    End While
-                    bytes = New Byte(6000) {}
-                    byteCount = 0
-                    If Stream.CanRead Then
-                        Do
+                    Do
+                        'Await Terminal's reply.
+                        While Not Stream.DataAvailable
                             If VirtualKey.KeyState(VirtualKey.enumVKey.VK_LCONTROL) AndAlso VirtualKey.KeyState(VirtualKey.enumVKey.VK_SHIFT) Then Throw New Exception("User cancelled the transaction manually!")
-                            If Not IsConnected(ComClient) Then Throw New Exception("TCP Client Disconnected!")
-                            bytesRead = Stream.Read(bytes, byteCount, bytes.Length - byteCount) 'Blocking function. So nothing will be processed until data sent!
-                            byteCount += bytesRead ' Increment the number.
-                        Loop While bytes(byteCount - 1) <> 3
-                        ReDim Preserve bytes(byteCount - 1)
-                        GPEMessageList.Add(GPEMessage.ParseByteArray(bytes))
-                    Else
-                        Throw New Exception("Cannot read from Network Stream!")
-                    End If
+                            Threading.Thread.Sleep(200)
+                        End While
+                        bytes = New Byte(6000) {}
+                        byteCount = 0
+                        If Stream.CanRead Then
+                            Do
+                                If VirtualKey.KeyState(VirtualKey.enumVKey.VK_LCONTROL) AndAlso VirtualKey.KeyState(VirtualKey.enumVKey.VK_SHIFT) Then Throw New Exception("User cancelled the transaction manually!")
+                                If Not IsConnected(ComClient) Then Throw New Exception("TCP Client Disconnected!")
+                                bytesRead = Stream.Read(bytes, byteCount, 1) 'Blocking function. So nothing will be processed until data sent!
+                                byteCount += bytesRead ' Increment the number.
+                            Loop While bytes(byteCount - 1) <> 3
+                            ReDim Preserve bytes(byteCount - 1)
+                            GPEMessageList.Add(GPEMessage.ParseByteArray(bytes))
+                        Else
+                            Throw New Exception("Cannot read from Network Stream!")
+                        End If
 
-                    gpeResponse = GPEMessageList.Last
-                    If Not gpeResponse.CorrectlyFormatted Then Throw New Exception("Incorrectly formatted response!")
+                        gpeResponse = GPEMessageList.Last
+                        If Not gpeResponse.CorrectlyFormatted Then Throw New Exception("Incorrectly formatted response!")
+                    Loop Until Not gpeResponse.IsActivityMessage
 
                     GPEMessageList.Add(gpeResponse.GetConfirmationMessage)
                     Dim gpeConfirmation As GPEMessage = GPEMessageList.Last
