@@ -9,7 +9,7 @@ Imports System.Text
 Public Class GPEMessage
 
     Private Const STX As Byte = 2
-    Private Const ETX As Byte = 3
+    Public Const ETX As Byte = 3
     Private Const FS As Char = ChrW(&H1C)
     Private Const HeaderLength As Integer = 31
 

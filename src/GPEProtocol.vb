@@ -228,7 +228,7 @@ Public Class GPEProtocol
                             ' for the next read.
                             bytesRead = Stream.Read(bytes, byteCount, 1) 'Blocking function. So nothing will be processed until data sent!
                             byteCount += bytesRead ' Increment the number.
-                        Loop While bytes(byteCount - 1) <> 3
+                        Loop While bytes(byteCount - 1) <> ETX
                         ' Trims the array to exactly the bytes received. If 42 bytes were read,
                         ' the bounds become 0..41.
                         ReDim Preserve bytes(byteCount - 1)
@@ -263,7 +263,7 @@ Public Class GPEProtocol
                                 If Not IsConnected(ComClient) Then Throw New Exception("TCP Client Disconnected!")
                                 bytesRead = Stream.Read(bytes, byteCount, 1) 'Blocking function. So nothing will be processed until data sent!
                                 byteCount += bytesRead ' Increment the number.
-                            Loop While bytes(byteCount - 1) <> 3
+                            Loop While bytes(byteCount - 1) <> ETX
                             ReDim Preserve bytes(byteCount - 1)
                             GPEMessageList.Add(GPEMessage.ParseByteArray(bytes))
                         Else
@@ -362,7 +362,7 @@ Public Class GPEProtocol
                             If Not IsConnected(ComClient) Then Throw New Exception("TCP Client Disconnected!")
                             bytesRead = Stream.Read(bytes, byteCount, 1) 'Blocking function. So nothing will be processed until data sent!
                             byteCount += bytesRead ' Increment the number.
-                        Loop While bytes(byteCount - 1) <> 3
+                        Loop While bytes(byteCount - 1) <> ETX
                         ReDim Preserve bytes(byteCount - 1)
                         GPEMessageList.Add(GPEMessage.ParseByteArray(bytes))
                     Else
@@ -389,7 +389,7 @@ Public Class GPEProtocol
                                 If Not IsConnected(ComClient) Then Throw New Exception("TCP Client Disconnected!")
                                 bytesRead = Stream.Read(bytes, byteCount, 1) 'Blocking function. So nothing will be processed until data sent!
                                 byteCount += bytesRead ' Increment the number.
-                            Loop While bytes(byteCount - 1) <> 3
+                            Loop While bytes(byteCount - 1) <> ETX
                             ReDim Preserve bytes(byteCount - 1)
                             GPEMessageList.Add(GPEMessage.ParseByteArray(bytes))
                         Else
