@@ -101,16 +101,16 @@ Public Class GPEProtocol
         End Set
     End Property
 
-    Private _CashbackAount As Decimal = 0
+    Private _CashbackAmount As Decimal = 0
     ''' <summary>
     ''' Cashback amount requested by card holder (unsupported if zero - check with terminal)
     ''' </summary>
-    Property CashbackAount() As Decimal
+    Property CashbackAmount() As Decimal
         Get
-            Return _CashbackAount
+            Return _CashbackAmount
         End Get
         Set(value As Decimal)
-            _CashbackAount = value
+            _CashbackAmount = value
         End Set
     End Property
 
@@ -191,7 +191,7 @@ Public Class GPEProtocol
 
                     ' The request goes into the list before it is sent, so the final log contains
                     ' it even if sending fails.
-                    GPEMessageList.Add(GPEMessage.GetSaleRequest(TenderedAmount, CashbackAount, lReturns))
+                    GPEMessageList.Add(GPEMessage.GetSaleRequest(TenderedAmount, CashbackAmount, lReturns))
                     Dim gpeRequest As GPEMessage = GPEMessageList.Last
                     'Create bytes array equal to as transmission takes place (Buffered).
                     Trace.WriteLine("Sending Message ...", "GPE")
@@ -338,7 +338,7 @@ Public Class GPEProtocol
                     ' This throws after the connection is opened but before anything is sent.
                     If lastAuthorisedSale Is Nothing Then Throw New Exception("Could not find the last authorised transaction sale!")
 
-                    GPEMessageList.Add(lastAuthorisedSale.GetRefundRequest(TenderedAmount, CashbackAount))
+                    GPEMessageList.Add(lastAuthorisedSale.GetRefundRequest(TenderedAmount, CashbackAmount))
                     Dim gpeRequest As GPEMessage = GPEMessageList.Last
                     'Create bytes array equal to as transmission takes place (Buffered).
                     If Stream.CanWrite Then

@@ -229,7 +229,7 @@ Imports IBSPI
                 .SendTimeout = voPi._Settings.ClientSendTimeout
                 ' - Setup Values from GPE Plugin Control
                 .TenderedAmount = CDec(Me.txtTenderedAmount.Text)
-                .CashbackAount = CDec(Me.txtCashback.Text)
+                .CashbackAmount = CDec(Me.txtCashback.Text)
             End With
 
             ' Get an Authorisation from the Card Terminal
