@@ -20,7 +20,7 @@ Imports IBSPI
     Public Event TenderedAmountChanged As ITenderedOptionControl.TenderedAmountChangedEventHandler Implements ITenderedOptionControl.TenderedAmountChanged
     Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
 
-    Private ReadOnly Property FormatString As Object
+    Private ReadOnly Property FormatString As String
         Get
             ' This builds a .NET numeric format with DecimalPlaces zeros after the point. For 2 it
             ' is "#,##0.00", so 1234.5 prints as "1,234.50". For 0 or less it is "#,##0".
@@ -35,7 +35,7 @@ Imports IBSPI
     ''' The constructor reads this once for the text boxes' accuracy codes. FormatString reads it on
     ''' every use.
     ''' </summary>
-    Public Property DecimalPlaces As Int16 = 2I Implements ITenderedOptionControl.DecimalPlaces
+    Public Property DecimalPlaces As Int16 = 2 Implements ITenderedOptionControl.DecimalPlaces
 
     Private _Settings As clsGPEPluginSettings = Nothing
     Private ReadOnly Property Settings As clsGPEPluginSettings
@@ -105,9 +105,9 @@ Imports IBSPI
         Me.txtTenderedAmount.DecimalAccuracyCode = String.Format("{0},{1}", Me.DecimalPlaces, Me.DecimalPlaces)
         ' The amount starts at zero, so the load handler treats it as unset and fills in
         ' ShortAmount.
-        Me.txtTenderedAmount.Text = CStr(0.0)
+        Me.txtTenderedAmount.Text = "0"
         Me.txtCashback.DecimalAccuracyCode = String.Format("{0},{1}", Me.DecimalPlaces, Me.DecimalPlaces)
-        Me.txtCashback.Text = CStr(0.0)
+        Me.txtCashback.Text = "0"
     End Sub
 
     Public Property TenderedAmount As Decimal Implements ITenderedOptionControl.TenderedAmount
