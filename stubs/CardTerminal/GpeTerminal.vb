@@ -102,7 +102,7 @@ Public Class GpeTerminal
             Dim value As Integer = stream.ReadByte()
             If value < 0 Then Throw New IO.EndOfStreamException("The ECR closed the connection.")
             bytes.Add(CByte(value))
-        Loop Until bytes.Last = 3
+        Loop Until bytes.Last = GPEMessage.ETX
         Dim message As GPEMessage = GPEMessage.ParseByteArray(bytes.ToArray)
         Console.WriteLine(message.GetDescription)
         Return message
